@@ -176,7 +176,7 @@ ExitRoutine:
                                HTMLStream.Append(GetGroupStyle(row.Group, "&nbsp;", True, True).HTMLOutput)
 
                                'Export with the group title (grouped column name)
-                               HTMLStream.Append(GetGroupStyle(row.Group, HttpUtility.HtmlEncode(row.Group.HeaderCaption + ": " + row.GroupCaption), False, False, row.Table.Groups.Count - row.Group.Index + lngVisibleColumns).HTMLOutput)
+                               HTMLStream.Append(GetGroupStyle(row.Group, HttpUtility.HtmlEncode(row.Group.HeaderCaption + ": " + row.GroupCaption), False, False, row.Table.Groups.Count - row.Group.Index - 1 + lngVisibleColumns).HTMLOutput)
                                HTMLStream.Append(CloseRow)
                                '</GROUP HEADER ROWS>
                            Case RowType.Record
@@ -836,7 +836,7 @@ ExitRoutine:
                End If
 
 
-               .NoWrap = cell.Column.WordWrap
+               .NoWrap = Not (cell.Column.WordWrap)
            End With
 
 
@@ -1256,13 +1256,13 @@ ExitRoutine:
            ' condition decides the style.
            While fs.MoveNext()
                fc = DirectCast(fs.Current, GridEXFormatCondition)
-               ' A condition with a TargetColumn is never evaluated in this loop. For a preview
-               ' row, the first such condition ends the scan. Conditions without a TargetColumn
-               ' are tested against the cell in their own Column in the same row.
+               ' A condition with a TargetColumn formats only the cells of that column. For a
+               ' preview row, the first such condition ends the scan. Each condition is tested
+               ' against the cell in its own Column in the same row.
                If Not IsNothing(fc.TargetColumn) And isPreviewRow Then
                    Exit While
-               ElseIf Not IsNothing(fc.TargetColumn) Then
-                   If cell.Column IsNot fc.TargetColumn Then Continue While
+               ElseIf Not IsNothing(fc.TargetColumn) AndAlso cell.Column IsNot fc.TargetColumn Then
+                   Continue While
                Else
 
                    Cell2 = cell.Row.Cells(fc.Column.Key)
