@@ -15,7 +15,9 @@ Public Class PriceTextFileImporter
     Public Shared ReadOnly Property DateFormats() As String()
         Get
 
-            Return {}
+            ' Each pattern is one ParseDate reads exactly. None begins with DETECT or CUSTOM, the
+            ' prefixes of the dialog's own two entries.
+            Return {"yyyyMMdd", "yyyy-MM-dd", "MM/dd/yyyy", "dd/MM/yyyy", "dd.MM.yyyy", "yyyyMMddHHmm", "yyyy-MM-dd HH:mm", "MM/dd/yyyy HH:mm"}
 
         End Get
 
@@ -36,7 +38,11 @@ Public Class PriceTextFileImporter
         Public Sub New(xmlString As String)
             Dim stringReader As New StringReader(xmlString)
             Dim reader As New XmlTextReader(stringReader)
-            While reader.Read()
+            ' ReadInnerXml already moves the reader onto the next element, so advanceRead skips
+            ' the next Read, as in TSXmlImporter.
+            Dim advanceRead As Boolean = False
+            While advanceRead OrElse reader.Read()
+                advanceRead = False
                 reader.MoveToContent()
                 If (reader.NodeType = System.Xml.XmlNodeType.Element) Then
 
@@ -44,6 +50,7 @@ Public Class PriceTextFileImporter
 
                         Case "fields"
                             Dim s As String = reader.ReadInnerXml.Trim
+                            advanceRead = True
                             If s Is Nothing OrElse s.Length <= 0 Then
                                 Continue While 'they didn't say anything...
                             End If
@@ -58,6 +65,7 @@ Public Class PriceTextFileImporter
 
                         Case "delim"
                             Dim delimText As String = reader.ReadInnerXml.Trim
+                            advanceRead = True
                             If delimText Is Nothing OrElse delimText.Trim.Length <= 0 Then
                                 Continue While 'they didn't say anything...
                             End If
@@ -66,6 +74,7 @@ Public Class PriceTextFileImporter
                             Me.delim = System.Enum.Parse(GetType(DelimType), delimText.Trim)
                         Case "skip"
                             Dim skipText As String = reader.ReadInnerXml()
+                            advanceRead = True
                             If skipText Is Nothing OrElse skipText.Length <= 0 Then
                                 Continue While 'they didn't say anything...
                             End If
@@ -79,6 +88,7 @@ Public Class PriceTextFileImporter
                         Case "date"
                             Dim s As String
                             s = reader.ReadInnerXml.Trim
+                            advanceRead = True
                             If s.Length > 0 Then
                                 Me.dateFormat = s
                             Else
@@ -127,6 +137,104 @@ Public Class PriceTextFileImporter
     End Sub
 
 #End Region
+
+    ''' <summary>
+    ''' Imports a price text file: the guessed layout (or, when nothing can be guessed, the one
+    ''' last confirmed) is shown in frmImportTxtPrices for the user to confirm, then each symbol's
+    ''' bars are stored in a new price record of its instrument. Returns "SYMBOL (Compression)"
+    ''' per symbol, joined by ", ", or Nothing when the user cancels.
+    ''' </summary>
+    Public Function ImportTxtPrices(ByVal filename As String) As String
+        ' The layout the user confirmed last is kept here for the next import.
+        Dim layoutFile As String = Path.Combine(mAppPath, "ImportTxtPrices.xml")
+
+        Dim guesses As ParseInfo = GuessFields(filename)
+        If guesses Is Nothing AndAlso File.Exists(layoutFile) Then
+            guesses = New ParseInfo(File.ReadAllText(layoutFile))
+        End If
+
+        Dim info As ParseInfo
+        Using frm As New frmImportTxtPrices(guesses)
+            If frm.ShowDialog() <> DialogResult.OK Then Return Nothing
+            info = frm.ParseInfo
+        End Using
+        File.WriteAllText(layoutFile, info.ToXML())
+
+        ' Daily unless the dates show another interval.
+        Dim compression As pmData.enumCompressionTypes = pmData.enumCompressionTypes.Daily
+        Dim minutes As Integer = 0
+        GuessCompression(info, filename, compression, minutes)
+
+        ' All lines are read before anything is stored, so a line that fails to parse stores
+        ' nothing.
+        Dim bars As New Dictionary(Of String, List(Of Tuple(Of DateTime, Double())))
+        Dim lines As String() = File.ReadAllLines(filename)
+        For i As Integer = If(info.skipFirstLine, 1, 0) To lines.Length - 1
+            If lines(i).Trim = "" Then Continue For
+            Dim parts As String() = lines(i).Split(DelimTypeToString(info.delim)(0))
+            Dim symbol As String = Path.GetFileNameWithoutExtension(filename)
+            Dim barDate As DateTime = Nothing
+            ' Open, High, Low and Close; NaN until the line gives them.
+            Dim ohlc As Double() = {Double.NaN, Double.NaN, Double.NaN, Double.NaN}
+            For f As Integer = 0 To info.fields.Length - 1
+                Select Case info.fields(f)
+                    Case FieldType.DateField
+                        barDate = ParseDate(parts(f).Trim, info.dateFormat)
+                    Case FieldType.SymbolField
+                        symbol = parts(f).Trim
+                    Case FieldType.OpenField
+                        ohlc(0) = Double.Parse(parts(f))
+                    Case FieldType.HighField
+                        ohlc(1) = Double.Parse(parts(f))
+                    Case FieldType.LowField
+                        ohlc(2) = Double.Parse(parts(f))
+                    Case FieldType.CloseField
+                        ohlc(3) = Double.Parse(parts(f))
+                End Select
+            Next f
+            ' A missing Open, High or Low takes the Close.
+            For p As Integer = 0 To 2
+                If Double.IsNaN(ohlc(p)) Then ohlc(p) = ohlc(3)
+            Next p
+            If Not bars.ContainsKey(symbol) Then bars.Add(symbol, New List(Of Tuple(Of DateTime, Double())))
+            bars(symbol).Add(Tuple.Create(barDate, ohlc))
+        Next i
+
+        Dim imported As New List(Of String)
+        For Each symbol As String In bars.Keys
+            ' The instrument is found or added with point value 1, and gets a new price record.
+            Dim instrumentdsp As New pmDataSetProviders.dspInstrument
+            Dim instrumentID As Integer = instrumentdsp.GetInstrumentID(symbol, 1, -1)
+            If instrumentID > 0 Then
+                instrumentdsp.LoadDetails(instrumentID, False, False)
+            Else
+                Dim instrumentRecord As New pmData.InstrumentRecord
+                instrumentRecord.Symbol = symbol
+                instrumentRecord.PointValue = 1
+                instrumentdsp.Add(instrumentRecord)
+            End If
+
+            Dim pricedsp As New pmDataSetProviders.dspPrice(True, 400, 250)
+            Dim priceID As Integer = pricedsp.AddPrice(instrumentdsp.DetailId, Now, Now, compression, 0, 1, False)
+            pricedsp.LoadDetails(priceID, False, False)
+
+            Dim pricebar As New pmDataSetProviders.PriceBar(pricedsp.DetailId, Nothing, Nothing)
+            pricebar.CreatePriceFile()
+            For Each bar As Tuple(Of DateTime, Double()) In bars(symbol)
+                pricebar.AppendBar(bar.Item1, bar.Item2(0), bar.Item2(1), bar.Item2(2), bar.Item2(3), 0, 0)
+            Next bar
+            pricebar.ClosePriceFile()
+
+            ' Minutes is only stored for intraday compressions.
+            If compression = pmData.enumCompressionTypes.Intra_Day Then
+                pricedsp.Minutes = minutes
+            End If
+            pricedsp.SaveDetails(False, False)
+            imported.Add(symbol & " (" & pricedsp.CompressionName & ")")
+        Next symbol
+
+        Return String.Join(", ", imported)
+    End Function
 
     ''' <summary>
     ''' Parses exactly with the invariant culture. Without a format it tries the fixed list,

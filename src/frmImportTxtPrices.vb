@@ -52,7 +52,7 @@ Public Class frmImportTxtPrices
         ' Index 0 is "Detect Automatically", which keeps the custom pattern box hidden.
         cmbDateFormat.SelectedIndex = 0
 
-        chkIgnoreFirstLine.Checked = False
+        chkIgnoreFirstLine.Checked = guesses IsNot Nothing AndAlso guesses.skipFirstLine
 
     End Sub
 

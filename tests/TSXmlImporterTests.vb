@@ -25,4 +25,47 @@ Public Class TSXmlImporterTests
         Assert.Equal(TSXmlImporter.TSTrade.TSTradeType.SellShort, es.Trades(0).TSType)
         Assert.Equal(New DateTime(2020, 1, 2, 9, 30, 0), es.Trades(2).TradeDate)
     End Sub
+
+    Private Shared Function PriceFile(ByVal folder As String, ByVal name As String, ByVal symbol As String, ByVal pointValue As Integer) As String
+        Dim bars As New Text.StringBuilder
+        For i As Integer = 0 To 2
+            bars.Append("<Bar><Date><Year>2020</Year><Month>1</Month><Day>2</Day><Hour>9</Hour><Minute>" & (30 + 5 * i) & "</Minute><Second>0</Second></Date><Open>10</Open><High>12</High><Low>9</Low><Close>" & (11 + i) & "</Close><Volume>100</Volume></Bar>")
+        Next
+        Dim file As String = Path.Combine(folder, name)
+        IO.File.WriteAllText(file, "<TSExport><SystemInfo><SysInfo><Symbol>" & symbol & "</Symbol><PointValue>" & pointValue & "</PointValue><Compression>1</Compression></SysInfo></SystemInfo><Prices>" & bars.ToString() & "</Prices></TSExport>")
+        Return file
+    End Function
+
+    <Fact>
+    Public Sub ImportTsXmlMktPrices_AddsInstrumentAndIntradayPriceSeries()
+        ProgramData.Clear()
+        Dim folder As String = TestFolder.Create()
+
+        Dim imported As String = New TSXmlImporter(folder).ImportTsXmlMktPrices(PriceFile(folder, "es.xml", "ES", 50))
+
+        Assert.Equal("ES (Intraday)", imported)
+        Dim instrument As DataRow = ProgramData.Table("Instrument").Rows(0)
+        Assert.Equal("ES", instrument("Symbol"))
+        Assert.Equal(50.0, instrument("PointValue"))
+        Dim price As DataRow = ProgramData.Table("Price").Rows(0)
+        Assert.Equal(instrument("InstrumentID"), price("InstrumentID"))
+        Assert.Equal(5, price("Minutes"))
+        Assert.Equal({"2020-01-02 09:30:00,10,12,9,11,100,0", "2020-01-02 09:35:00,10,12,9,12,100,0", "2020-01-02 09:40:00,10,12,9,13,100,0"}, ProgramData.Bars(price("PriceID")))
+    End Sub
+
+    <Fact>
+    Public Sub ImportTsXmlMktPrices_ReusesInstrumentOfSamePointValueAndRefusesAnother()
+        ProgramData.Clear()
+        Dim folder As String = TestFolder.Create()
+        Dim importer As New TSXmlImporter(folder)
+        importer.ImportTsXmlMktPrices(PriceFile(folder, "first.xml", "ES", 50))
+
+        Assert.Equal("ES (Intraday)", importer.ImportTsXmlMktPrices(PriceFile(folder, "second.xml", "ES", 50)))
+        Dim ex As Exception = Assert.Throws(Of Exception)(Function() importer.ImportTsXmlMktPrices(PriceFile(folder, "third.xml", "ES", 20)))
+
+        Assert.Equal("Error importing: point value mismatch", ex.Message)
+        Assert.Equal(1, ProgramData.Table("Instrument").Rows.Count)
+        Assert.Equal(2, ProgramData.Table("Price").Rows.Count)
+        Assert.Null(importer.ImportTsXmlMktPrices(Path.Combine(folder, "missing.xml")))
+    End Sub
 End Class

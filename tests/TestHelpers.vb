@@ -69,3 +69,25 @@ Friend Class FormAnswer
         mTimer.Dispose()
     End Sub
 End Class
+
+''' <summary>
+''' The program's stored instruments and price series.
+''' </summary>
+Friend Module ProgramData
+    ''' <summary>
+    ''' Removes what earlier tests stored.
+    ''' </summary>
+    Public Sub Clear()
+        If Directory.Exists(pmDataSetProviders.dspBase.DataFolder) Then Directory.Delete(pmDataSetProviders.dspBase.DataFolder, True)
+    End Sub
+
+    Public Function Table(ByVal name As String) As DataTable
+        Dim ds As New DataSet
+        ds.ReadXml(Path.Combine(pmDataSetProviders.dspBase.DataFolder, name & ".xml"))
+        Return ds.Tables(name)
+    End Function
+
+    Public Function Bars(ByVal priceID As Integer) As String()
+        Return File.ReadAllLines(Path.Combine(pmDataSetProviders.dspBase.DataFolder, "Price" & priceID & ".csv"))
+    End Function
+End Module
