@@ -413,13 +413,6 @@ Public Class pmAutomation
                 ReDim Preserve portParms(iTemp - 1)
             End If
             stratTab = backtestFileTabs.Item("Exclusions")
-            If Not excludedSymbols Is Nothing Then
-                For i As Integer = 0 To excludedSymbols.Length - 1
-                    stratTab.Cells(i, 0).Value = excludedSymbols(i).SystemGroupID
-                    stratTab.Cells(i, 1).Value = excludedSymbols(i).InstrumentID
-                Next
-
-            End If
             ' Exclusions use the same one-record-per-row read as the parameter sheets, with
             ' two columns.
             iVal = stratTab.Rows.Count - 1
