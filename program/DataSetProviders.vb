@@ -2,6 +2,7 @@ Namespace pmDataSetProviders
     ''' <summary>
     ''' Base of the program's data set providers. Each keeps one table of the program's data,
     ''' stored as XML in the data folder, and one record of it, the detail, to read and change.
+    ''' Arguments whose use no caller shows are kept and left unused.
     ''' </summary>
     Public MustInherit Class dspBase
         ''' <summary>
