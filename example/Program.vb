@@ -51,7 +51,7 @@ Module Program
 
         ' A price text file, through its layout dialog.
         Dim textFile As String = Path.Combine(folder, "SPY.txt")
-        File.WriteAllLines(textFile, Enumerable.Range(0, 12).Select(Function(i) #1/2/2020#.AddDays(i).ToString("yyyyMMdd") & "," & (320 + i)))
+        File.WriteAllLines(textFile, {"Date,Close"}.Concat(Enumerable.Range(0, 12).Select(Function(i) #1/2/2020#.AddDays(i).ToString("yyyyMMdd") & "," & (320 + i))))
         Console.WriteLine("ImportTxtPrices: " & New PriceTextFileImporter(folder).ImportTxtPrices(textFile))
 
         ' A back-test saved, listed, loaded and compared.

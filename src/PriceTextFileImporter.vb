@@ -168,8 +168,9 @@ Public Class PriceTextFileImporter
         ' All lines are read before anything is stored, so a line that fails to parse stores
         ' nothing.
         Dim bars As New Dictionary(Of String, List(Of Tuple(Of DateTime, Double())))
+        ' As in the guesses, the first line is taken for a header, and skipFirstLine drops the next.
         Dim lines As String() = File.ReadAllLines(filename)
-        For i As Integer = If(info.skipFirstLine, 1, 0) To lines.Length - 1
+        For i As Integer = If(info.skipFirstLine, 2, 1) To lines.Length - 1
             If lines(i).Trim = "" Then Continue For
             Dim parts As String() = lines(i).Split(DelimTypeToString(info.delim)(0))
             Dim symbol As String = Path.GetFileNameWithoutExtension(filename)

@@ -26,11 +26,7 @@ Public Class PriceTextFileImporterTests
         Dim file As String = WriteFile(folder, "SPY.txt", {"Date,Close"}.Concat(Series(#1/2/2020#, 1440, 12, "yyyyMMdd", "{0},{1}")))
 
         Dim imported As String
-        Using answer As New FormAnswer(Sub(f)
-                                           Dim frm As frmImportTxtPrices = CType(f, frmImportTxtPrices)
-                                           frm.chkIgnoreFirstLine.Checked = True
-                                           frm.btnOK.PerformClick()
-                                       End Sub)
+        Using answer As New FormAnswer(Sub(f) CType(f, frmImportTxtPrices).btnOK.PerformClick())
             imported = New PriceTextFileImporter(folder).ImportTxtPrices(file)
         End Using
 
@@ -39,7 +35,7 @@ Public Class PriceTextFileImporterTests
         Dim bars As String() = ProgramData.Bars(price("PriceID"))
         Assert.Equal(12, bars.Length)
         Assert.Equal("2020-01-02 00:00:00,100,100,100,100,0,0", bars(0))
-        Assert.Contains("<fields>Date,Close</fields><delim>Comma</delim><skip>True</skip>", IO.File.ReadAllText(Path.Combine(folder, "ImportTxtPrices.xml")))
+        Assert.Contains("<fields>Date,Close</fields><delim>Comma</delim><skip>False</skip>", IO.File.ReadAllText(Path.Combine(folder, "ImportTxtPrices.xml")))
     End Sub
 
     <Fact>
