@@ -69,23 +69,27 @@ Public Class GridExporter
 			FileOpen(FNum, OutputFile, OpenMode.Binary)
 		Catch Ex As Exception
 			MsgBox(Ex.Message, MsgBoxStyle.Critical, pmResources.Properties.Resources.STR_EXPORT_TITLE)
+			GoTo ExitRoutine
 		End Try
 
 		HTMLStream = New StringBuilder
 
-		With Grid
-               ' Any other CellLayoutMode writes an empty string to the file.
-               Select Case Grid.RootTable.CellLayoutMode
-                   Case CellLayoutMode.UseColumns
-                       BuildColumnLayout(.RootTable, HTMLStream, SelectionOnly)
-                   Case CellLayoutMode.UseColumnSets
-                       BuildColumnSetLayout(.RootTable, HTMLStream, SelectionOnly)
-               End Select
-		End With
+		' The file is closed even when building the HTML fails.
+		Try
+			With Grid
+	               ' Any other CellLayoutMode writes an empty string to the file.
+	               Select Case Grid.RootTable.CellLayoutMode
+	                   Case CellLayoutMode.UseColumns
+	                       BuildColumnLayout(.RootTable, HTMLStream, SelectionOnly)
+	                   Case CellLayoutMode.UseColumnSets
+	                       BuildColumnSetLayout(.RootTable, HTMLStream, SelectionOnly)
+	               End Select
+			End With
 
-		FilePut(FNum, HTMLStream.ToString)
-
-		FileClose(FNum)
+			FilePut(FNum, HTMLStream.ToString)
+		Finally
+			FileClose(FNum)
+		End Try
 
 		If LaunchBrowser Then
 			' The path is quoted so that a path containing spaces is passed as a single
@@ -596,7 +600,7 @@ ExitRoutine:
        End Function
 
        Private Function GetColumnSetHeaderStyle(ByRef cs As GridEXColumnSet, Optional ByVal FirstColumnSet As Boolean = False) As TableCell
-           Dim tc As New TableCell(cs.Caption)
+           Dim tc As New TableCell(HttpUtility.HtmlEncode(cs.Caption))
 
            ExtractStyle(cs.Table.GridEX, tc, False, cs.Table.GridEX.HeaderFormatStyle, cs.Table.HeaderFormatStyle, cs.HeaderStyle)
            tc.Align = SetAlignment(cs.HeaderAlignment, cs.Table.GridEX.RightToLeft)
@@ -622,7 +626,7 @@ ExitRoutine:
        End Function
 
        Private Function GetHeaderStyle(ByRef col As GridEXColumn, Optional ByVal FirstColumn As Boolean = False) As TableCell
-           Dim tc As New TableCell(col.Caption)
+           Dim tc As New TableCell(HttpUtility.HtmlEncode(col.Caption))
 
            ExtractStyle(col.GridEX, tc, False, col.GridEX.HeaderFormatStyle, col.Table.HeaderFormatStyle, col.HeaderStyle)
            tc.Align = SetAlignment(col.HeaderAlignment, col.GridEX.RightToLeft)
@@ -1548,6 +1552,8 @@ ExitRoutine:
 
            If bCancelExport Then Exit Sub
 
+           ' When every grid's worksheet was dropped, there is nothing to save.
+           If xlWorksheets.Count = 0 Then Throw New Exception("No worksheet was exported.")
            ' The first worksheet is made active, so the workbook opens on it.
            xlWorksheets.ActiveWorksheet = xlWorksheets(0)
            Application.DoEvents()
@@ -1562,7 +1568,8 @@ ExitRoutine:
                    'The .xlsx file is written to a temporary directory and then zipped,
                    'so that it can be opened with Excel 2003 as well
 
-                   Dim sTempFilename As String = Path.GetTempFileName.Replace(".tmp", "")
+                   Dim sTempFile As String = Path.GetTempFileName
+                   Dim sTempFilename As String = sTempFile.Replace(".tmp", "")
                    If Not Directory.Exists(sTempFilename) Then Call Directory.CreateDirectory(sTempFilename)
 
                    Try
@@ -1574,6 +1581,7 @@ ExitRoutine:
                    Finally
                        Try
                            Call Directory.Delete(sTempFilename, True)
+                           Call File.Delete(sTempFile)
                        Catch ex As Exception
                        End Try
                    End Try

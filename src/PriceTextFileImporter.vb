@@ -341,7 +341,7 @@ Public Class PriceTextFileImporter
     ''' Guesses the bar interval from the gaps between consecutive dates. Each gap is counted under
     ''' its TimeSpan text, and the first gap seen ten times that is under a day, exactly one day,
     ''' seven days or 26 to 34 days decides. Returns False when there is no date column or no data
-    ''' line, or when the file ends first.
+    ''' line, when a line cannot be read, or when the file ends first.
     ''' </summary>
     Private Function GuessCompression(ByVal guesses As ParseInfo, ByVal filename As String, ByRef compression As Global.pmStruct.pmData.enumCompressionTypes, ByRef minutes As Integer) As Boolean
         'This function attempts to guess the compression from the date
@@ -440,6 +440,7 @@ Public Class PriceTextFileImporter
 
             Return False
         Catch e As Exception
+            Return False
         Finally
             Try
                 reader.Close()

@@ -22,22 +22,25 @@ Public Class TSXmlImporter
                 Dim fs As FileStream = fi.OpenRead
                 Dim xmlrdr As New XmlTextReader(fs)
 
-                ' ParseSysMktXml must run before ParseTradesXml on the same reader: it stops at
-                ' the end of the SystemInfo element, and trade parsing continues from that
-                ' position to the end of the document.
-                Dim sysMkt As SysMktInfo = ParseSysMktXml(xmlrdr)
-                Dim trades As TSTrade() = ParseTradesXml(xmlrdr, sysMkt.Symbol)
-                ' Files with the same symbol are merged into one entry, and the SysMktInfo of the
-                ' first such file is kept. A parse error in any file propagates and ends the whole
-                ' import, so entries from earlier files are not returned.
-                If imported.Contains(sysMkt.Symbol) Then
-                    CType(imported.Item(sysMkt.Symbol), TSSymbolTrades).AddTrades(trades)
-                Else
-                    Dim tsTrades As New TSSymbolTrades(sysMkt, trades)
-                    imported.Add(sysMkt.Symbol, tsTrades)
-                End If
-                fs.Close()
-                xmlrdr.Close()
+                Try
+                    ' ParseSysMktXml must run before ParseTradesXml on the same reader: it stops at
+                    ' the end of the SystemInfo element, and trade parsing continues from that
+                    ' position to the end of the document.
+                    Dim sysMkt As SysMktInfo = ParseSysMktXml(xmlrdr)
+                    Dim trades As TSTrade() = ParseTradesXml(xmlrdr, sysMkt.Symbol)
+                    ' Files with the same symbol are merged into one entry, and the SysMktInfo of the
+                    ' first such file is kept. A parse error in any file propagates and ends the whole
+                    ' import, so entries from earlier files are not returned.
+                    If imported.Contains(sysMkt.Symbol) Then
+                        CType(imported.Item(sysMkt.Symbol), TSSymbolTrades).AddTrades(trades)
+                    Else
+                        Dim tsTrades As New TSSymbolTrades(sysMkt, trades)
+                        imported.Add(sysMkt.Symbol, tsTrades)
+                    End If
+                Finally
+                    fs.Close()
+                    xmlrdr.Close()
+                End Try
 
             End If
         Next
@@ -55,51 +58,55 @@ Public Class TSXmlImporter
         Dim fs As FileStream = fi.OpenRead
         Dim xmlrdr As New XmlTextReader(fs)
 
-        Dim instrumentdsp As New pmDataSetProviders.dspInstrument
+        ' The file is closed even when the import fails.
+        Try
+            Dim instrumentdsp As New pmDataSetProviders.dspInstrument
 
 
 
-        ' -----------------------------------
-        ' SYSTEM INFO - INSTRUMENT AND PRICES
-        ' -----------------------------------
-        Dim sysmkt As SysMktInfo = ParseSysMktXml(xmlrdr)
-        Dim instrumentRecord As New pmStruct.pmData.InstrumentRecord
-        Dim instrumentID As Integer = instrumentdsp.GetInstrumentID(sysmkt.Symbol, 1, -1)
-        ' A positive ID means the symbol already exists. Otherwise a new instrument is added with
-        ' only Symbol and PointValue set.
-        If instrumentID > 0 Then
-            ' Instrument already exists, load it
-            instrumentdsp.LoadDetails(instrumentID, False, False)
-            ' Check to be sure it has the same pointVal
-            If instrumentdsp.PointValue <> sysmkt.PointValue Then
-                Throw New Exception("Error importing: point value mismatch")
+            ' -----------------------------------
+            ' SYSTEM INFO - INSTRUMENT AND PRICES
+            ' -----------------------------------
+            Dim sysmkt As SysMktInfo = ParseSysMktXml(xmlrdr)
+            Dim instrumentRecord As New pmStruct.pmData.InstrumentRecord
+            Dim instrumentID As Integer = instrumentdsp.GetInstrumentID(sysmkt.Symbol, 1, -1)
+            ' A positive ID means the symbol already exists. Otherwise a new instrument is added with
+            ' only Symbol and PointValue set.
+            If instrumentID > 0 Then
+                ' Instrument already exists, load it
+                instrumentdsp.LoadDetails(instrumentID, False, False)
+                ' Check to be sure it has the same pointVal
+                If instrumentdsp.PointValue <> sysmkt.PointValue Then
+                    Throw New Exception("Error importing: point value mismatch")
+                End If
+            Else
+                ' INSTRUMENT DOES NOT EXIST
+                instrumentRecord.Symbol = sysmkt.Symbol
+                instrumentRecord.PointValue = sysmkt.PointValue
+                instrumentdsp.Add(instrumentRecord)
             End If
-        Else
-            ' INSTRUMENT DOES NOT EXIST
-            instrumentRecord.Symbol = sysmkt.Symbol
-            instrumentRecord.PointValue = sysmkt.PointValue
-            instrumentdsp.Add(instrumentRecord)
-        End If
 
-        ' ADD A PRICE
-        Dim pricedsp As New pmDataSetProviders.dspPrice(True, 400, 250)
-        Dim priceID As Integer = pricedsp.AddPrice(instrumentdsp.DetailId, Now, Now, pmDataSetProviders.dspBase.GetCompressionIDFromName(sysmkt.Compression), 0, 1, False)
-        pricedsp.LoadDetails(priceID, False, False)
+            ' ADD A PRICE
+            Dim pricedsp As New pmDataSetProviders.dspPrice(True, 400, 250)
+            Dim priceID As Integer = pricedsp.AddPrice(instrumentdsp.DetailId, Now, Now, pmDataSetProviders.dspBase.GetCompressionIDFromName(sysmkt.Compression), 0, 1, False)
+            pricedsp.LoadDetails(priceID, False, False)
 
 
-        Dim pricebars As Integer = ImportBarsFromTsXml(xmlrdr, instrumentdsp.Symbol, pricedsp)
-        If sysmkt.Compression = "Intraday" Or _
-            sysmkt.Compression = pmResources.Properties.Resources.GENERIC_UNITS_SECONDS Or _
-            sysmkt.Compression = pmResources.Properties.Resources.GENERIC_UNITS_MINUTES Then
-            ' Minutes is only stored for intraday-type compressions. For others, the interval from
-            ' ImportBarsFromTsXml is discarded.
-            pricedsp.Minutes = pricebars
-        End If
-        pricedsp.SaveDetails(False, False)
-        fs.Close()
-        ' Returns the symbol followed by the price record's compression name in parentheses, or
-        ' Nothing if the file does not exist.
-        Return sysmkt.Symbol & " (" & pricedsp.CompressionName & ")"
+            Dim pricebars As Integer = ImportBarsFromTsXml(xmlrdr, instrumentdsp.Symbol, pricedsp)
+            If sysmkt.Compression = "Intraday" Or _
+                sysmkt.Compression = pmResources.Properties.Resources.GENERIC_UNITS_SECONDS Or _
+                sysmkt.Compression = pmResources.Properties.Resources.GENERIC_UNITS_MINUTES Then
+                ' Minutes is only stored for intraday-type compressions. For others, the interval from
+                ' ImportBarsFromTsXml is discarded.
+                pricedsp.Minutes = pricebars
+            End If
+            pricedsp.SaveDetails(False, False)
+            ' Returns the symbol followed by the price record's compression name in parentheses, or
+            ' Nothing if the file does not exist.
+            Return sysmkt.Symbol & " (" & pricedsp.CompressionName & ")"
+        Finally
+            fs.Close()
+        End Try
     End Function
 
     ''' <summary>
@@ -265,123 +272,128 @@ Public Class TSXmlImporter
         Dim pricebar As New pmDataSetProviders.PriceBar(pricedsp.DetailId, Nothing, Nothing)
         pricebar.CreatePriceFile()
 
-        Do
-            If xmlrdr.NodeType = XmlNodeType.Element AndAlso xmlrdr.Name = "Bar" Then
-                Dim barDate As DateTime = Nothing
-                Dim barOpen As Double = 0
-                Dim barHigh As Double = 0
-                Dim barLow As Double = 0
-                Dim barClose As Double = 0
-                Dim barVolume As Double = 0
-                Dim barVolumen As Double = 0
+        ' The price file is closed even when a bar fails to parse.
+        Try
+            Do
+                If xmlrdr.NodeType = XmlNodeType.Element AndAlso xmlrdr.Name = "Bar" Then
+                    Dim barDate As DateTime = Nothing
+                    Dim barOpen As Double = 0
+                    Dim barHigh As Double = 0
+                    Dim barLow As Double = 0
+                    Dim barClose As Double = 0
+                    Dim barVolume As Double = 0
+                    Dim barVolumen As Double = 0
 
-                Dim advanceRead As Boolean = False
-                While advanceRead OrElse xmlrdr.Read
-                    advanceRead = False
-                    If xmlrdr.NodeType = XmlNodeType.EndElement AndAlso xmlrdr.Name = "Bar" Then
+                    Dim advanceRead As Boolean = False
+                    While advanceRead OrElse xmlrdr.Read
+                        advanceRead = False
+                        If xmlrdr.NodeType = XmlNodeType.EndElement AndAlso xmlrdr.Name = "Bar" Then
 
-                        If Not dafirst Then
-                            dafirst = True
+                            If Not dafirst Then
+                                dafirst = True
 
-                        End If
-                        pricebar.AppendBar(barDate, barOpen, barHigh, barLow, barClose, barVolume, barVolumen)
+                            End If
+                            pricebar.AppendBar(barDate, barOpen, barHigh, barLow, barClose, barVolume, barVolumen)
 
-                        ' A date equal to Nothing (DateTime.MinValue) counts as unset, so a bar
-                        ' with no Date element is not used as the first or second date. Only the
-                        ' first two dated bars are recorded.
-                        If firstDate = Nothing Then
-                            firstDate = barDate
-                        ElseIf secondDate = Nothing Then
-                            secondDate = barDate
+                            ' A date equal to Nothing (DateTime.MinValue) counts as unset, so a bar
+                            ' with no Date element is not used as the first or second date. Only the
+                            ' first two dated bars are recorded.
+                            If firstDate = Nothing Then
+                                firstDate = barDate
+                            ElseIf secondDate = Nothing Then
+                                secondDate = barDate
+                                Exit While
+                            End If
                             Exit While
                         End If
-                        Exit While
-                    End If
-                    If xmlrdr.NodeType = XmlNodeType.Element Then
-                        Select Case xmlrdr.Name
-                            Case "Open"
-                                barOpen = Double.Parse(xmlrdr.ReadInnerXml)
-                                advanceRead = True
-                            Case "High"
-                                barHigh = Double.Parse(xmlrdr.ReadInnerXml)
-                                advanceRead = True
-                            Case "Low"
-                                barLow = Double.Parse(xmlrdr.ReadInnerXml)
-                                advanceRead = True
-                            Case "Close"
-                                barClose = Double.Parse(xmlrdr.ReadInnerXml)
-                                advanceRead = True
-                            Case "Volume", "Volumen"
-                                ' Volume and Volumen both fill barVolume; barVolumen is always
-                                ' passed as 0.
-                                barVolume = Double.Parse(xmlrdr.ReadInnerXml)
-                                advanceRead = True
-                            Case "Date"
+                        If xmlrdr.NodeType = XmlNodeType.Element Then
+                            Select Case xmlrdr.Name
+                                Case "Open"
+                                    barOpen = Double.Parse(xmlrdr.ReadInnerXml)
+                                    advanceRead = True
+                                Case "High"
+                                    barHigh = Double.Parse(xmlrdr.ReadInnerXml)
+                                    advanceRead = True
+                                Case "Low"
+                                    barLow = Double.Parse(xmlrdr.ReadInnerXml)
+                                    advanceRead = True
+                                Case "Close"
+                                    barClose = Double.Parse(xmlrdr.ReadInnerXml)
+                                    advanceRead = True
+                                Case "Volume", "Volumen"
+                                    ' Volume and Volumen both fill barVolume; barVolumen is always
+                                    ' passed as 0.
+                                    barVolume = Double.Parse(xmlrdr.ReadInnerXml)
+                                    advanceRead = True
+                                Case "Date"
 
-                                Dim Y As Integer = 0
-                                Dim M As Integer = 0
-                                Dim D As Integer = 0
-                                Dim H As Integer = 0
-                                Dim Mi As Integer = 0
-                                Dim S As Integer = 0
+                                    Dim Y As Integer = 0
+                                    Dim M As Integer = 0
+                                    Dim D As Integer = 0
+                                    Dim H As Integer = 0
+                                    Dim Mi As Integer = 0
+                                    Dim S As Integer = 0
 
-                                Dim advanceInnerRead As Boolean = False
-                                While advanceInnerRead OrElse xmlrdr.Read
-                                    advanceInnerRead = False
-                                    If xmlrdr.NodeType = XmlNodeType.EndElement AndAlso xmlrdr.Name = "Date" Then
-                                        barDate = New DateTime(Y, M, D, H, Mi, S)
-                                        Exit While
-                                    End If
+                                    Dim advanceInnerRead As Boolean = False
+                                    While advanceInnerRead OrElse xmlrdr.Read
+                                        advanceInnerRead = False
+                                        If xmlrdr.NodeType = XmlNodeType.EndElement AndAlso xmlrdr.Name = "Date" Then
+                                            barDate = New DateTime(Y, M, D, H, Mi, S)
+                                            Exit While
+                                        End If
 
-                                    If xmlrdr.NodeType = XmlNodeType.Element Then
-                                        Select Case xmlrdr.Name
-                                            Case "Year"
-                                                Y = Integer.Parse(xmlrdr.ReadInnerXml)
-                                                advanceInnerRead = True
-                                            Case "Month"
-                                                M = Integer.Parse(xmlrdr.ReadInnerXml)
-                                                advanceInnerRead = True
-                                            Case "Day"
-                                                D = Integer.Parse(xmlrdr.ReadInnerXml)
-                                                advanceInnerRead = True
-                                            Case "Hour"
-                                                H = Integer.Parse(xmlrdr.ReadInnerXml)
-                                                advanceInnerRead = True
-                                            Case "Minute"
-                                                Mi = Integer.Parse(xmlrdr.ReadInnerXml)
-                                                advanceInnerRead = True
-                                            Case "Second"
-                                                S = Integer.Parse(xmlrdr.ReadInnerXml)
-                                                advanceInnerRead = True
-                                        End Select
+                                        If xmlrdr.NodeType = XmlNodeType.Element Then
+                                            Select Case xmlrdr.Name
+                                                Case "Year"
+                                                    Y = Integer.Parse(xmlrdr.ReadInnerXml)
+                                                    advanceInnerRead = True
+                                                Case "Month"
+                                                    M = Integer.Parse(xmlrdr.ReadInnerXml)
+                                                    advanceInnerRead = True
+                                                Case "Day"
+                                                    D = Integer.Parse(xmlrdr.ReadInnerXml)
+                                                    advanceInnerRead = True
+                                                Case "Hour"
+                                                    H = Integer.Parse(xmlrdr.ReadInnerXml)
+                                                    advanceInnerRead = True
+                                                Case "Minute"
+                                                    Mi = Integer.Parse(xmlrdr.ReadInnerXml)
+                                                    advanceInnerRead = True
+                                                Case "Second"
+                                                    S = Integer.Parse(xmlrdr.ReadInnerXml)
+                                                    advanceInnerRead = True
+                                            End Select
 
-                                    End If
-                                End While
+                                        End If
+                                    End While
 
-                        End Select
-                    End If
-                End While
+                            End Select
+                        End If
+                    End While
 
-            End If
-            If xmlrdr.NodeType = XmlNodeType.EndElement And xmlrdr.Name.StartsWith("Prices") Then
-                pricebar.ClosePriceFile()
-                ' Get minutes
-                If firstDate = Nothing Or secondDate = Nothing Then
-                    Return 0
-                Else
-                    Dim difference As TimeSpan = secondDate.Subtract(firstDate)
-                    ' CInt rounds to the nearest whole minute with ties to even, so a 90-second
-                    ' gap (1.5) gives 2.
-                    If CInt(difference.TotalMinutes) > 60 Then
+                End If
+                If xmlrdr.NodeType = XmlNodeType.EndElement And xmlrdr.Name.StartsWith("Prices") Then
+                    pricebar.ClosePriceFile()
+                    ' Get minutes
+                    If firstDate = Nothing Or secondDate = Nothing Then
                         Return 0
                     Else
-                        Return CInt(difference.TotalMinutes)
+                        Dim difference As TimeSpan = secondDate.Subtract(firstDate)
+                        ' CInt rounds to the nearest whole minute with ties to even, so a 90-second
+                        ' gap (1.5) gives 2.
+                        If CInt(difference.TotalMinutes) > 60 Then
+                            Return 0
+                        Else
+                            Return CInt(difference.TotalMinutes)
+                        End If
                     End If
+
                 End If
 
-            End If
-
-        Loop While xmlrdr.Read()
+            Loop While xmlrdr.Read()
+        Finally
+            pricebar.ClosePriceFile()
+        End Try
 
         pricebar.ClosePriceFile()
         Return 0

@@ -33,6 +33,8 @@ Public Class pmTradeExporter
                 line = position.Key & "," & position.Value.ToString()
                 writer.WriteLine(line)
             Next position
+            ' Flushed here, so a write that fails (a full disk, say) is reported below.
+            writer.Flush()
         Catch ex As Exception
             pmMessageBoxes.DialogMgr.Instance().ErrorBox(pmResources.Properties.Resources.ERROR_IO_ERROR, String.Format(pmResources.Properties.Resources.ERROR_TRADE_EXPORT_FILE_ERROR, sTradeFile))
         Finally

@@ -124,6 +124,31 @@ Public Class GridExporterTests
     End Sub
 
     <Fact>
+    Public Sub ExportToHTML_WritesCaptionsAndCellTextAsHtmlText()
+        Dim grid As GridEX = TradesGrid(True)
+        grid.RootTable.ColumnSets(0).Caption = "<Trade>"
+        grid.RootTable.Columns("Price").Caption = "P&L"
+        grid.GetRow(1).Cells("Symbol").Value = "S&P"
+
+        Dim html As String = ExportHtml(grid)
+
+        Assert.Contains(">&lt;Trade&gt;</TD>", html)
+        Assert.Contains(">P&amp;L</TD>", html)
+        Assert.Contains(">S&amp;P</TD>", html)
+    End Sub
+
+    <Fact>
+    Public Sub ExportToHTML_FileThatCannotBeOpenedIsReportedAndNothingWritten()
+        Dim file As String = Path.Combine(TestFolder.Create(), "missing", "grid.htm")
+
+        Using answer As New FormAnswer(AddressOf FormAnswer.CloseMessageBox)
+            Call New GridExporter().ExportToHTML(TradesGrid(False), file, False)
+            Assert.Equal({pmResources.Properties.Resources.STR_EXPORT_TITLE}, answer.Titles)
+        End Using
+        Assert.False(IO.File.Exists(file))
+    End Sub
+
+    <Fact>
     Public Sub ExportToHTML_SelectionOnlyWritesSelectedRows()
         Dim grid As GridEX = TradesGrid(False)
         grid.GetRow(2).Selected = True
