@@ -440,7 +440,6 @@ Public Class PriceTextFileImporter
 
             Return False
         Catch e As Exception
-            Return False
         Finally
             Try
                 reader.Close()
@@ -448,7 +447,7 @@ Public Class PriceTextFileImporter
                 'do nothing
             End Try
         End Try
-        Return True
+        Return False
     End Function
 
     ''' <summary>

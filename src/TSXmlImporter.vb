@@ -391,8 +391,9 @@ Public Class TSXmlImporter
                 End If
 
             Loop While xmlrdr.Read()
-        Finally
+        Catch
             pricebar.ClosePriceFile()
+            Throw
         End Try
 
         pricebar.ClosePriceFile()
