@@ -1250,16 +1250,16 @@ ExitRoutine:
        ''' Returns the FormatStyle of the matching condition, or Nothing when none matches.
        ''' </summary>
        Private Function GetConditionFormatStyle(ByRef cell As GridEXCell, Optional ByVal isPreviewRow As Boolean = False) As GridEXFormatStyle
-           Dim fs As IEnumerator
+           Dim conditions As IEnumerator
            Dim fc As GridEXFormatCondition
-           Dim Cell2 As GridEXCell
+           Dim conditionCell As GridEXCell
 
            GetConditionFormatStyle = Nothing
-           fs = cell.Row.Table.FormatConditions.GetEnumerator
+           conditions = cell.Row.Table.FormatConditions.GetEnumerator
            ' All conditions are scanned and there is no exit on a match, so the last matching
            ' condition decides the style.
-           While fs.MoveNext()
-               fc = DirectCast(fs.Current, GridEXFormatCondition)
+           While conditions.MoveNext()
+               fc = DirectCast(conditions.Current, GridEXFormatCondition)
                ' A condition with a TargetColumn formats only the cells of that column. For a
                ' preview row, the first such condition ends the scan. Each condition is tested
                ' against the cell in its own Column in the same row.
@@ -1269,75 +1269,75 @@ ExitRoutine:
                    Continue While
                Else
 
-                   Cell2 = cell.Row.Cells(fc.Column.Key)
+                   conditionCell = cell.Row.Cells(fc.Column.Key)
                    With fc
-                       ' A null or DBNull value can only match operators 12, 13 and 14. All other
+                       ' A null or DBNull value can only match WasNull, IsNull and IsBlank. All other
                        ' operators are skipped for it.
-                       If IsNothing(Cell2.Value) Or IsDBNull(Cell2.Value) Then
+                       If IsNothing(conditionCell.Value) Or IsDBNull(conditionCell.Value) Then
                            Select Case .ConditionOperator
-                               Case 12, 13, 14 'WasNull, IsNull, IsBlank
+                               Case ConditionOperator.WasNull, ConditionOperator.IsNull, ConditionOperator.IsBlank
                                    GetConditionFormatStyle = fc.FormatStyle
                                Case Else
                            End Select
                        Else
                            Select Case .ConditionOperator
-                               Case 0 'Equal
-                                   If Cell2.Value.Equals(fc.Value1) Then
+                               Case ConditionOperator.Equal
+                                   If conditionCell.Value.Equals(fc.Value1) Then
                                        GetConditionFormatStyle = fc.FormatStyle
                                    End If
-                               Case 1 'Not EqualTo
-                                   If Not Cell2.Value.Equals(fc.Value1) Then
+                               Case ConditionOperator.NotEqual
+                                   If Not conditionCell.Value.Equals(fc.Value1) Then
                                        GetConditionFormatStyle = fc.FormatStyle
                                    End If
-                               Case 2 'GreaterThan
+                               Case ConditionOperator.GreaterThan
                                    ' These comparisons are late bound on Object values, so they
                                    ' follow the runtime types of the cell value and
                                    ' Value1/Value2.
-                                   If Cell2.Value > fc.Value1 Then
+                                   If conditionCell.Value > fc.Value1 Then
                                        GetConditionFormatStyle = fc.FormatStyle
                                    End If
-                               Case 3 'LessThan
-                                   If Cell2.Value < fc.Value1 Then
+                               Case ConditionOperator.LessThan
+                                   If conditionCell.Value < fc.Value1 Then
                                        GetConditionFormatStyle = fc.FormatStyle
                                    End If
-                               Case 4 'GreaterThanOrEqualTo
-                                   If Cell2.Value >= fc.Value1 Then
+                               Case ConditionOperator.GreaterThanOrEqualTo
+                                   If conditionCell.Value >= fc.Value1 Then
                                        GetConditionFormatStyle = fc.FormatStyle
                                    End If
-                               Case 5 'LessThanOrEqualTo
-                                   If Cell2.Value <= fc.Value1 Then
+                               Case ConditionOperator.LessThanOrEqualTo
+                                   If conditionCell.Value <= fc.Value1 Then
                                        GetConditionFormatStyle = fc.FormatStyle
                                    End If
-                               Case 6 'Between
-                                   If Cell2.Value >= fc.Value1 And Cell2.Value <= fc.Value2 Then
+                               Case ConditionOperator.Between
+                                   If conditionCell.Value >= fc.Value1 And conditionCell.Value <= fc.Value2 Then
                                        GetConditionFormatStyle = fc.FormatStyle
                                    End If
-                               Case 7 'NotBetween
-                                   If Not (Cell2.Value >= fc.Value1 And Cell2.Value <= fc.Value2) Then
+                               Case ConditionOperator.NotBetween
+                                   If Not (conditionCell.Value >= fc.Value1 And conditionCell.Value <= fc.Value2) Then
                                        GetConditionFormatStyle = fc.FormatStyle
                                    End If
-                               Case 8 'Contains
-                                   If CType(Cell2.Value, String).IndexOf(fc.Value1) > -1 Then
+                               Case ConditionOperator.Contains
+                                   If CType(conditionCell.Value, String).IndexOf(fc.Value1) > -1 Then
                                        GetConditionFormatStyle = fc.FormatStyle
                                    End If
-                               Case 9 'Does Not Contain
-                                   If CType(Cell2.Value, String).IndexOf(fc.Value1) = -1 Then
+                               Case ConditionOperator.NotContains
+                                   If CType(conditionCell.Value, String).IndexOf(fc.Value1) = -1 Then
                                        GetConditionFormatStyle = fc.FormatStyle
                                    End If
-                               Case 10 'BeginsWith
-                                   If CType(Cell2.Value, String).StartsWith(fc.Value1) Then
+                               Case ConditionOperator.BeginsWith
+                                   If CType(conditionCell.Value, String).StartsWith(fc.Value1) Then
                                        GetConditionFormatStyle = fc.FormatStyle
                                    End If
-                               Case 11 'Endswith
-                                   If CType(Cell2.Value, String).EndsWith(fc.Value1) Then
+                               Case ConditionOperator.EndsWith
+                                   If CType(conditionCell.Value, String).EndsWith(fc.Value1) Then
                                        GetConditionFormatStyle = fc.FormatStyle
                                    End If
-                               Case 14 'IsBlank
-                                   If CType(Cell2.Value, String).Length = 0 Then
+                               Case ConditionOperator.IsBlank
+                                   If CType(conditionCell.Value, String).Length = 0 Then
                                        GetConditionFormatStyle = fc.FormatStyle
                                    End If
-                               Case 15 'IsNotBlank
-                                   If CType(Cell2.Value, String).Length > 0 Then
+                               Case ConditionOperator.IsNotBlank
+                                   If CType(conditionCell.Value, String).Length > 0 Then
                                        GetConditionFormatStyle = fc.FormatStyle
                                    End If
                                Case Else

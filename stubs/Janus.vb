@@ -198,7 +198,7 @@ Namespace Janus.Windows.GridEX
     End Enum
 
     ''' <summary>
-    ''' Numbered as the exporter's comments give them.
+    ''' The operators of a format condition.
     ''' </summary>
     Public Enum ConditionOperator
         Equal = 0
