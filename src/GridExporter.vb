@@ -1375,7 +1375,7 @@ ExitRoutine:
            Dim RK As RegistryKey
 
            'Attempt to open the registry key here
-           RK = Registry.ClassesRoot.OpenSubKey(ClassName + "\\shell\\open\\command", False)
+           RK = Registry.ClassesRoot.OpenSubKey(ClassName + "\shell\open\command", False)
 
            'Get the default value
            GetLauncherPath = CStr(RK.GetValue(""))
