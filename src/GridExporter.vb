@@ -948,7 +948,6 @@ ExitRoutine:
            Dim intRow As Integer
            Dim intCol As Integer = 0
            Dim xlCell As ExcelCell
-           Dim olng As Long = 0
            Dim dblValue As Double
            Dim iCurMaxWidth As Integer
            Dim sValue As String
@@ -957,15 +956,6 @@ ExitRoutine:
            If tbl Is Nothing Then
                Throw New Exception("The export to Excel can not be completed.  There is no data to export.")
            End If
-
-           For Each grdCol In tbl.Columns
-               If Not IsNothing(grdCol) Then
-                   If grdCol.Visible And grdCol.Position >= 0 Then
-                       olng += 1
-
-                   End If
-               End If
-           Next grdCol
 
            'add table header beginning
            For lngCol = 0 To tbl.Columns.Count - 1
@@ -1124,24 +1114,24 @@ ExitRoutine:
        ''' returned as it was.
        ''' </summary>
        Private Function ConvertGridNumbFormat(ByVal grdFmt As String) As String
-           Dim iRes As String = grdFmt
+           Dim sFormat As String = grdFmt
 
            Try
 
                'Only "N" formats are translated
                Dim iPlaces As Integer
-               If (iRes.ToUpper.StartsWith("N")) Then
-                   iPlaces = CType(iRes.Substring(1), Integer)
-                   iRes = "#0."
+               If (sFormat.ToUpper.StartsWith("N")) Then
+                   iPlaces = CType(sFormat.Substring(1), Integer)
+                   sFormat = "#0."
                    For i As Integer = 1 To iPlaces
-                       iRes = iRes & "0"
+                       sFormat = sFormat & "0"
                    Next
                End If
            Catch xEx As Exception
 
            End Try
 
-           Return iRes
+           Return sFormat
        End Function
 
        ''' <summary>
