@@ -92,13 +92,13 @@ Public Class TSXmlImporter
             pricedsp.LoadDetails(priceID, False, False)
 
 
-            Dim pricebars As Integer = ImportBarsFromTsXml(xmlrdr, instrumentdsp.Symbol, pricedsp)
+            Dim minutes As Integer = ImportBarsFromTsXml(xmlrdr, instrumentdsp.Symbol, pricedsp)
             If sysmkt.Compression = "Intraday" Or _
                 sysmkt.Compression = pmResources.Properties.Resources.GENERIC_UNITS_SECONDS Or _
                 sysmkt.Compression = pmResources.Properties.Resources.GENERIC_UNITS_MINUTES Then
                 ' Minutes is only stored for intraday-type compressions. For others, the interval from
                 ' ImportBarsFromTsXml is discarded.
-                pricedsp.Minutes = pricebars
+                pricedsp.Minutes = minutes
             End If
             pricedsp.SaveDetails(False, False)
             ' Returns the symbol followed by the price record's compression name in parentheses, or
@@ -266,7 +266,6 @@ Public Class TSXmlImporter
 
         Dim firstDate As DateTime = Nothing
         Dim secondDate As DateTime = Nothing
-        Dim dafirst As Boolean = False
         ' save things
 
         Dim pricebar As New pmDataSetProviders.PriceBar(pricedsp.DetailId, Nothing, Nothing)
@@ -288,11 +287,6 @@ Public Class TSXmlImporter
                     While advanceRead OrElse xmlrdr.Read
                         advanceRead = False
                         If xmlrdr.NodeType = XmlNodeType.EndElement AndAlso xmlrdr.Name = "Bar" Then
-
-                            If Not dafirst Then
-                                dafirst = True
-
-                            End If
                             pricebar.AppendBar(barDate, barOpen, barHigh, barLow, barClose, barVolume, barVolumen)
 
                             ' A date equal to Nothing (DateTime.MinValue) counts as unset, so a bar
@@ -302,7 +296,6 @@ Public Class TSXmlImporter
                                 firstDate = barDate
                             ElseIf secondDate = Nothing Then
                                 secondDate = barDate
-                                Exit While
                             End If
                             Exit While
                         End If
