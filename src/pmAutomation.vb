@@ -119,7 +119,6 @@ Public Class pmAutomation
         If System.IO.File.Exists(sFile) Then System.IO.File.Delete(sFile)
         Dim backTestFile As New GemBox.Spreadsheet.ExcelFile
         Dim backtestFileTabs As GemBox.Spreadsheet.ExcelWorksheetCollection = backTestFile.Worksheets
-        Dim iIter As Integer = 0
         Dim backTestSheet As ExcelWorksheet = backtestFileTabs.Add("Settings")
         backTestSheet.Cells(0, 0).Value = "Backtest"
         backTestSheet.Cells(0, 1).Value = sName
@@ -149,9 +148,8 @@ Public Class pmAutomation
         ' LoadAutomation treats every row as a record, so a header would be read as data. Save
         ' and load must keep the same column order.
         backTestSheet = backtestFileTabs.Add("MMParameters")
-        iIter = 0
         If Not mmParms Is Nothing Then
-            For i As Integer = iIter To mmParms.Length + iIter - 1
+            For i As Integer = 0 To mmParms.Length - 1
                 backTestSheet.Cells(i, 0).Value = mmParms(i).SystemGroupName
                 backTestSheet.Cells(i, 1).Value = mmParms(i).SystemGroupId
                 backTestSheet.Cells(i, 2).Value = mmParms(i).StrategyName
@@ -162,9 +160,8 @@ Public Class pmAutomation
         End If
 
         backTestSheet = backtestFileTabs.Add("RankingParameters")
-        iIter = 0
         If Not rankingParms Is Nothing Then
-            For i As Integer = iIter To rankingParms.Length + iIter - 1
+            For i As Integer = 0 To rankingParms.Length - 1
                 backTestSheet.Cells(i, 0).Value = rankingParms(i).SystemGroupName
                 backTestSheet.Cells(i, 1).Value = rankingParms(i).SystemGroupId
                 backTestSheet.Cells(i, 2).Value = rankingParms(i).StrategyName
@@ -175,7 +172,6 @@ Public Class pmAutomation
         End If
 
         backTestSheet = backtestFileTabs.Add("Parameters")
-        iIter = 0
         If Not stratParms Is Nothing Then
             For i As Integer = 0 To stratParms.Length - 1
                 backTestSheet.Cells(i, 0).Value = stratParms(i).SystemGroupName
@@ -187,7 +183,6 @@ Public Class pmAutomation
             Next
         End If
         backTestSheet = backtestFileTabs.Add("PortfolioParameters")
-        iIter = 0
         If Not portParms Is Nothing Then
             For i As Integer = 0 To portParms.Length - 1
                 backTestSheet.Cells(i, 0).Value = portParms(i).SystemGroupName
@@ -322,28 +317,28 @@ Public Class pmAutomation
             ' does not run, and the result becomes Nothing.
             iVal = rankingsTab.Rows.Count - 1
             ReDim rankingParms(iVal)
-            Dim iIter As Integer = 0
+            iTemp = 0
             For i As Integer = 0 To iVal
-                ' A row that fails to convert is skipped without advancing iIter, so the next
+                ' A row that fails to convert is skipped without advancing iTemp, so the next
                 ' good row overwrites that slot. The ReDim Preserve below trims any
                 ' half-filled slot at the end.
                 Try
-                    rankingParms(iIter).SystemGroupName = rankingsTab.Cells(i, 0).Value
-                    rankingParms(iIter).SystemGroupId = rankingsTab.Cells(i, 1).Value
-                    rankingParms(iIter).StrategyName = rankingsTab.Cells(i, 2).Value
-                    rankingParms(iIter).StrategyInstanceId = rankingsTab.Cells(i, 3).Value
-                    rankingParms(iIter).Parm.Name = rankingsTab.Cells(i, 4).Value
-                    rankingParms(iIter).Parm.Value = rankingsTab.Cells(i, 5).Value
-                    iIter += 1
+                    rankingParms(iTemp).SystemGroupName = rankingsTab.Cells(i, 0).Value
+                    rankingParms(iTemp).SystemGroupId = rankingsTab.Cells(i, 1).Value
+                    rankingParms(iTemp).StrategyName = rankingsTab.Cells(i, 2).Value
+                    rankingParms(iTemp).StrategyInstanceId = rankingsTab.Cells(i, 3).Value
+                    rankingParms(iTemp).Parm.Name = rankingsTab.Cells(i, 4).Value
+                    rankingParms(iTemp).Parm.Value = rankingsTab.Cells(i, 5).Value
+                    iTemp += 1
                 Catch ex As Exception
                 End Try
             Next
             ' No readable rows gives Nothing rather than an empty array. SaveAutomation writes
             ' an empty sheet for Nothing, so Nothing round-trips.
-            If iIter = 0 Then
+            If iTemp = 0 Then
                 rankingParms = Nothing
             Else
-                ReDim Preserve rankingParms(iIter - 1)
+                ReDim Preserve rankingParms(iTemp - 1)
             End If
 
             Dim mmTab As ExcelWorksheet = backtestFileTabs.Item("MMParameters")
@@ -412,16 +407,16 @@ Public Class pmAutomation
             Else
                 ReDim Preserve portParms(iTemp - 1)
             End If
-            stratTab = backtestFileTabs.Item("Exclusions")
+            Dim exclusionsTab As ExcelWorksheet = backtestFileTabs.Item("Exclusions")
             ' Exclusions use the same one-record-per-row read as the parameter sheets, with
             ' two columns.
-            iVal = stratTab.Rows.Count - 1
+            iVal = exclusionsTab.Rows.Count - 1
             ReDim excludedSymbols(iVal)
             iTemp = 0
             For i As Integer = 0 To iVal
                 Try
-                    excludedSymbols(iTemp).SystemGroupID = stratTab.Cells(i, 0).Value
-                    excludedSymbols(iTemp).InstrumentID = stratTab.Cells(i, 1).Value
+                    excludedSymbols(iTemp).SystemGroupID = exclusionsTab.Cells(i, 0).Value
+                    excludedSymbols(iTemp).InstrumentID = exclusionsTab.Cells(i, 1).Value
                     iTemp += 1
                 Catch ex As Exception
                 End Try
