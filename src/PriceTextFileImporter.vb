@@ -109,11 +109,11 @@ Public Class PriceTextFileImporter
             Dim produced As New Text.StringBuilder
             produced.Append("<ParseInfo>")
             produced.Append("<fields>")
-            Dim delimeter As String = ""
+            Dim delimiter As String = ""
             For Each val As FieldType In Me.fields
-                produced.Append(delimeter)
+                produced.Append(delimiter)
                 produced.Append(FieldTypeToString(val))
-                delimeter = ","
+                delimiter = ","
             Next val
             produced.Append("</fields>")
             produced.Append("<delim>")
@@ -343,7 +343,7 @@ Public Class PriceTextFileImporter
     ''' seven days or 26 to 34 days decides. Returns False when there is no date column or no data
     ''' line, when a line cannot be read, or when the file ends first.
     ''' </summary>
-    Private Function GuessCompression(ByVal guesses As ParseInfo, ByVal filename As String, ByRef compression As Global.pmStruct.pmData.enumCompressionTypes, ByRef minutes As Integer) As Boolean
+    Private Function GuessCompression(ByVal guesses As ParseInfo, ByVal filename As String, ByRef compression As pmData.enumCompressionTypes, ByRef minutes As Integer) As Boolean
         'This function attempts to guess the compression from the date
         '  difference between consecutive lines.  The first difference
         '  that appears 10 times decides: less than a day is intraday,
