@@ -1240,23 +1240,20 @@ ExitRoutine:
        ''' Returns the FormatStyle of the matching condition, or Nothing when none matches.
        ''' </summary>
        Private Function GetConditionFormatStyle(ByRef cell As GridEXCell, Optional ByVal isPreviewRow As Boolean = False) As GridEXFormatStyle
-           Dim conditions As IEnumerator
            Dim fc As GridEXFormatCondition
            Dim conditionCell As GridEXCell
 
            GetConditionFormatStyle = Nothing
-           conditions = cell.Row.Table.FormatConditions.GetEnumerator
            ' All conditions are scanned and there is no exit on a match, so the last matching
            ' condition decides the style.
-           While conditions.MoveNext()
-               fc = DirectCast(conditions.Current, GridEXFormatCondition)
+           For Each fc In cell.Row.Table.FormatConditions
                ' A condition with a TargetColumn formats only the cells of that column. For a
                ' preview row, the first such condition ends the scan. Each condition is tested
                ' against the cell in its own Column in the same row.
                If Not IsNothing(fc.TargetColumn) And isPreviewRow Then
-                   Exit While
+                   Exit For
                ElseIf Not IsNothing(fc.TargetColumn) AndAlso cell.Column IsNot fc.TargetColumn Then
-                   Continue While
+                   Continue For
                Else
 
                    conditionCell = cell.Row.Cells(fc.Column.Key)
@@ -1336,7 +1333,7 @@ ExitRoutine:
                        End If
                    End With
                End If
-           End While
+           Next fc
        End Function
 
        ''' <summary>
