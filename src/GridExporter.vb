@@ -1442,7 +1442,6 @@ ExitRoutine:
            Dim excelFile As New ExcelFile
            Dim xlWorksheets As ExcelWorksheetCollection = excelFile.Worksheets
            Dim xlWorksheet As ExcelWorksheet
-           Dim ExpGrid As GridEX
 
            Dim sExportType As String = "xls"
            Dim sNumberFormat As String = ""
@@ -1505,10 +1504,7 @@ ExitRoutine:
                        If bCancelExport Then Exit Sub
 
                        Try
-                           ExpGrid = .ExportGrid
-                           With ExpGrid
-                               QuickBuildByColumns(.RootTable, xlWorksheet, sNumberFormat, sCurrencyFormat, sPercentFormat)
-                           End With
+                           QuickBuildByColumns(.ExportGrid.RootTable, xlWorksheet, sNumberFormat, sCurrencyFormat, sPercentFormat)
                            bSuccess = True
                        Catch xEx As Exception
                            ' When a sheet runs out of memory, the user chooses between dropping
